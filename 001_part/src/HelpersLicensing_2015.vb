@@ -386,7 +386,7 @@ Public Class HelpersLicensing_2015
       Dim _Attributes() As System.ComponentModel.DescriptionAttribute = CType(fieldInfo.GetCustomAttributes(GetType(System.ComponentModel.DescriptionAttribute), False), System.ComponentModel.DescriptionAttribute())
 
       If _Attributes.Length > 0 Then
-        value = Helpers.Resources.GetString(rm, False, _Attributes(0).Description)
+        value = HelpersObnorelPublic.Resources.GetString(rm, False, _Attributes(0).Description)
         If value = "" OrElse value.StartsWith("(NOT FOUND!)") Then value = responseStatus.ToString
       End If
 
@@ -412,7 +412,7 @@ Public Class HelpersLicensing_2015
       Dim _Attributes() As System.ComponentModel.DescriptionAttribute = CType(fieldInfo.GetCustomAttributes(GetType(System.ComponentModel.DescriptionAttribute), False), System.ComponentModel.DescriptionAttribute())
 
       If _Attributes.Length > 0 Then
-        value = Helpers.Resources.GetString(rm, False, _Attributes(0).Description)
+        value = HelpersObnorelPublic.Resources.GetString(rm, False, _Attributes(0).Description)
         If value = "" OrElse value.StartsWith("(NOT FOUND!)") Then value = responseStatus.ToString
       End If
 
@@ -436,7 +436,7 @@ Public Class HelpersLicensing_2015
       Dim description$ = [Enum].GetName(GetType(Enums.ResponseStatus), responseStatus)
       description = Replace(description, "_", " ")
 
-      Dim rm = Helpers.Resources.GetResourceManager(1033, lcid, "")
+      Dim rm = HelpersObnorelPublic.Resources.GetResourceManager(1033, lcid, "")
       ' The localized status text is sent in the Error field of the response, without a license
       ' file.
       description = HelpersObnorelPublic.Resources.GetString(rm, "license_ENUMSTR", "", CInt(responseStatus), False)

@@ -38,11 +38,11 @@ public partial class licensing_cisco_license : System.Web.UI.Page
         switch (pRequest.Window)
         {
             //Remap to new title URL
-            case HelpersLicenseForm.ParentWindow.Splash:
+            case HelpersLicenseForm.ParentWindow.TfrmLicenseSplash:
                 Response.Redirect("license_TfrmLicenseSplash.aspx" + qryString);
                 break;
 
-            case HelpersLicenseForm.ParentWindow.Editor:
+            case HelpersLicenseForm.ParentWindow.TfrmSettingsEditor:
                 Response.Redirect("license_TfrmSettingsEditor.aspx" + qryString);
                 break;
         }
