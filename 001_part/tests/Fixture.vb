@@ -14,6 +14,8 @@ Public Module Fixture
   Public Function NewRequest(query As String) As IO.StringWriter
     DB.FileName = IO.Path.GetTempFileName
     Dim output As New IO.StringWriter
+    AppDomain.CurrentDomain.SetData(".appPath", Environment.CurrentDirectory)
+    AppDomain.CurrentDomain.SetData(".appVPath", "/")
     HttpContext.Current = New HttpContext(New HttpRequest("", "http://localhost/license.aspx", query), New HttpResponse(output))
     Return output
   End Function
@@ -64,7 +66,7 @@ Public Module Fixture
   End Function
 
   Public Function Lines(buffer() As Byte) As String()
-    Return Split(Text.Encoding.UTF8.GetString(buffer), vbCrLf)
+    Return Split(Text.Encoding.UTF8.GetString(If(buffer, {})), vbCrLf)
   End Function
 
 End Module
