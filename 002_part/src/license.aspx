@@ -1,0 +1,1 @@
+<%@ Page Language="C#" Inherits="licensing_cisco_license" %>
