@@ -41,6 +41,15 @@ Public Module Fixture
   End Sub
 
   ''' <summary>
+  ''' Activates key K1 for machine M1 through the licensing page's helper: status, license file lines, error.
+  ''' </summary>
+  Public Function Activate() As (AutoprovLibs.Enums.ResponseStatus, String(), String)
+    Dim result As AutoprovLibs.Enums.ResponseStatus, apr() As Byte = Nothing, [error] = ""
+    Call New HelpersLicensing_2015.DoAction(7).GenerateKeyAPR("K1", New Date(2015, 3, 7, 14, 5, 9), 0, True, "M1", "", "", result, apr, [error])
+    Return (result, Lines(apr), [error])
+  End Function
+
+  ''' <summary>
   ''' A template file with these lines.
   ''' </summary>
   Public Function Template(ParamArray lines() As String) As String

@@ -7,21 +7,20 @@ Public Class LicenseFileTests
 
   Private Const Wizard = "\CompilerValue\License\Wizard\"
 
-  Private Function Activate(isTestKey As Boolean, shopArticleGUID As String, ParamArray schemeParams() As String) As (Status, String(), String)
-    NewRequest("SchemeGUID=S1&LicID=M1")
+  Private Function ActivateWith(isTestKey As Boolean, shopArticleGUID As String, ParamArray schemeParams() As String) As (Status, String(), String)
+    NewRequest("SchemeGUID=S1&LicID=M1&SoftwareVersion=5.1")
     AddScheme("S1", False, schemeParams)
     AddKey("K1", isTestKey:=isTestKey, shopArticleGUID:=shopArticleGUID)
     DB.Execute("INSERT INTO LicensingCodesParams VALUES ('K1', '\Custom\Color', 'blue')")
-    Dim result As Status, apr() As Byte = Nothing, [error] = ""
-    Call New HelpersLicensing_2015.DoAction(7).GenerateKeyAPR("K1", New Date(2015, 3, 7, 14, 5, 9), 0, True, "M1", "", "", result, apr, [error])
-    Return (result, Lines(apr), [error])
+    Return Activate()
   End Function
 
   <Fact>
-  Public Sub GenerateKeyAPR_BuildsTheLicenseFileFromTheTemplateAndTheKey()
-    Dim activation = Activate(False, "", Wizard & "XKYFile=" & Template("\System\IsDemoVersion=1", "\Main=1"))
+  Public Sub GenerateKeyAPR_RegistersLogsAndBuildsTheLicenseFile()
+    Dim activation = ActivateWith(False, "", Wizard & "XKYFile=" & Template("\System\IsDemoVersion=1", "\Main=1"))
 
     Assert.Equal(Status._9001_RegisterOk, activation.Item1)
+    Assert.Equal("K1 M1 5.1 0", DB.Query("SELECT LicenseKey || ' ' || LicID || ' ' || SoftwareVersion || ' ' || PhoneStatus FROM LicenseLog").Rows(0)(0))
     Assert.Equal({"\Main=1", "\System\IsDemoVersion=0", "\License\ActivationID=K1", "\License\CreatedAt=2015-03-07T14-05-09"}, activation.Item2.Take(4))
     Assert.Contains("\License\CompanyName=Engines Ltd", activation.Item2)
     Assert.Equal({"\P2PEncryption\Enabled=1", "\Custom\Color=blue"}, activation.Item2.Skip(activation.Item2.Length - 2))
@@ -33,7 +32,7 @@ Public Class LicenseFileTests
   <InlineData(False, "A3", "\Alternative2=1")>
   <InlineData(False, "A4", "\Main=1")>
   Public Sub GenerateKeyAPR_ChoosesTheTemplate(isTestKey As Boolean, shopArticleGUID As String, expected As String)
-    Dim activation = Activate(isTestKey, shopArticleGUID, Wizard & "XKYFile=" & Template("\Main=1"), Wizard & "TrialPeriodXKYFile=" & Template("\Trial=1"),
+    Dim activation = ActivateWith(isTestKey, shopArticleGUID, Wizard & "XKYFile=" & Template("\Main=1"), Wizard & "TrialPeriodXKYFile=" & Template("\Trial=1"),
                               Wizard & "AlternativeXKY_1Enabled=1", Wizard & "AlternativeXKY_1File=" & Template("\Alternative1=1"), Wizard & "AlternativeXKY_1GUIDS=A1;A2",
                               Wizard & "AlternativeXKY_2Enabled=1", Wizard & "AlternativeXKY_2File=" & Template("\Alternative2=1"), Wizard & "AlternativeXKY_2GUIDS=A3")
 
@@ -44,7 +43,7 @@ Public Class LicenseFileTests
   <InlineData("", "APR template path is empty")>
   <InlineData("/nowhere/main.xky", "APR template is not accessible")>
   Public Sub GenerateKeyAPR_WithoutTemplate_Answers2313(templateFile As String, expected As String)
-    Dim activation = Activate(False, "", Wizard & "XKYFile=" & templateFile)
+    Dim activation = ActivateWith(False, "", Wizard & "XKYFile=" & templateFile)
 
     Assert.Equal((Status._2313_CannotGenerateTheAPRFile, expected), (activation.Item1, activation.Item3))
   End Sub

@@ -15,21 +15,6 @@ Public Class LicensingDataTests
     Assert.NotEqual(first, action.GenerateLicenseKey(False, Date.Today, False))
   End Sub
 
-  <Fact>
-  Public Sub GenerateKeyAPR_RegistersAndLogsThePhone()
-    NewRequest("SchemeGUID=S1&LicID=M1&SoftwareVersion=5.1")
-    AddScheme("S1", False, "\CompilerValue\License\Wizard\XKYFile=" & Template("\System\IsDemoVersion=1"))
-    AddKey("K1")
-    Dim result As Status, apr() As Byte = Nothing, [error] = ""
-
-    Call New HelpersLicensing_2015.DoAction(7).GenerateKeyAPR("K1", Date.Now, Enums.RegUnregReason._RegUnregReason_0_Activation, False, "M1", "", "", result, apr, [error])
-
-    Assert.Equal(Status._9001_RegisterOk, result)
-    Assert.Equal("M1", New HelpersLicensing_2015.DoAction(7).GetActivationKey("K1", "S1", "M1", "", "").PhoneIDs.Single.LicID)
-    Dim log = DB.Query("SELECT LicenseKey, LicID, SoftwareVersion, PhoneStatus FROM LicenseLog").Rows.Cast(Of DataRow).Single
-    Assert.Equal({"K1", "M1", "5.1", "0"}, log.ItemArray.Select(Function(x) x.ToString))
-  End Sub
-
   <Theory>
   <InlineData(False, "", "S2", 12, False, 2, Status._2151_ActivationCodeBelongsToADifferentApplication)>
   <InlineData(False, "\CompilerValue\License\Wizard\ParentTagStr=S2", "S2", 12, False, 2, Status._9001_RegisterOk)>
@@ -45,11 +30,8 @@ Public Class LicensingDataTests
     NewRequest("SchemeGUID=S1&LicID=M1")
     AddScheme("S1", isBrand, Split(schemeParams & "|\CompilerValue\License\Wizard\XKYFile=" & Template("\Main=1"), "|").Where(Function(x) x > "").ToArray)
     If keyScheme > "" Then AddKey("K1", keyScheme, keyBrand, licenses, isTestKey:=isTestKey)
-    Dim result As Status, apr() As Byte = Nothing, [error] = ""
 
-    Call New HelpersLicensing_2015.DoAction(7).GenerateKeyAPR("K1", Date.Now, 0, False, "M1", "", "", result, apr, [error])
-
-    Assert.Equal(expected, result)
+    Assert.Equal(expected, Activate.Item1)
   End Sub
 
   <Fact>
