@@ -125,12 +125,10 @@ Namespace HelpersAutoprov
   Public Class PhoneParams
 
     Public Class AprParam
-      Public Property Name As String
-      Public Property Value As String
+      Inherits XmlBuilder.XmlNodeAttribute
 
       Sub New(name As String, value As String)
-        Me.Name = name
-        Me.Value = value
+        MyBase.New(name, value)
       End Sub
     End Class
 
