@@ -17,12 +17,12 @@ Public Class HelpersLicensing_2015
 
     Dim xkyFile$ = PhoneParams.GetAprParamValue(schemeParams, "\CompilerValue\License\Wizard\XKYFile")
     Dim TrialPeriodXKYFile$ = PhoneParams.GetAprParamValue(schemeParams, "\CompilerValue\License\Wizard\TrialPeriodXKYFile")
-    Dim lsp2_BREnabled As Boolean = PhoneParams.GetAprParamValue(schemeParams, "\CompilerValue\License\Wizard\AlternativeXKY_1Enabled") = "1"
-    Dim lsp2_BRFile = PhoneParams.GetAprParamValue(schemeParams, "\CompilerValue\License\Wizard\AlternativeXKY_1File")
-    Dim lsp2_BRGUIDs = Split(PhoneParams.GetAprParamValue(schemeParams, "\CompilerValue\License\Wizard\AlternativeXKY_1GUIDS"), ";")
-    Dim lsp3_BREnabled As Boolean = PhoneParams.GetAprParamValue(schemeParams, "\CompilerValue\License\Wizard\AlternativeXKY_2Enabled") = "1"
-    Dim lsp3_BRFile = PhoneParams.GetAprParamValue(schemeParams, "\CompilerValue\License\Wizard\AlternativeXKY_2File")
-    Dim lsp3_BRGUIDs = Split(PhoneParams.GetAprParamValue(schemeParams, "\CompilerValue\License\Wizard\AlternativeXKY_2GUIDS"), ";")
+    Dim alternativeXKY1Enabled As Boolean = PhoneParams.GetAprParamValue(schemeParams, "\CompilerValue\License\Wizard\AlternativeXKY_1Enabled") = "1"
+    Dim alternativeXKY1File = PhoneParams.GetAprParamValue(schemeParams, "\CompilerValue\License\Wizard\AlternativeXKY_1File")
+    Dim alternativeXKY1GUIDs = Split(PhoneParams.GetAprParamValue(schemeParams, "\CompilerValue\License\Wizard\AlternativeXKY_1GUIDS"), ";")
+    Dim alternativeXKY2Enabled As Boolean = PhoneParams.GetAprParamValue(schemeParams, "\CompilerValue\License\Wizard\AlternativeXKY_2Enabled") = "1"
+    Dim alternativeXKY2File = PhoneParams.GetAprParamValue(schemeParams, "\CompilerValue\License\Wizard\AlternativeXKY_2File")
+    Dim alternativeXKY2GUIDs = Split(PhoneParams.GetAprParamValue(schemeParams, "\CompilerValue\License\Wizard\AlternativeXKY_2GUIDS"), ";")
 
     ' Every wizard value above must be read before this line. The parameter is rebound here to a
     ' fresh list, so the scheme values are no longer reachable afterwards. The caller's list is
@@ -56,11 +56,11 @@ Public Class HelpersLicensing_2015
         xkyFile = TrialPeriodXKYFile
       End If
 
-    ElseIf lsp2_BREnabled = True AndAlso Array.IndexOf(lsp2_BRGUIDs, (CType(activationKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).ShopArticleGUID)) > -1 Then
-      xkyFile = lsp2_BRFile
+    ElseIf alternativeXKY1Enabled = True AndAlso Array.IndexOf(alternativeXKY1GUIDs, (CType(activationKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).ShopArticleGUID)) > -1 Then
+      xkyFile = alternativeXKY1File
 
-    ElseIf lsp3_BREnabled = True AndAlso Array.IndexOf(lsp3_BRGUIDs, CType(activationKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).ShopArticleGUID) > -1 Then
-      xkyFile = lsp3_BRFile
+    ElseIf alternativeXKY2Enabled = True AndAlso Array.IndexOf(alternativeXKY2GUIDs, CType(activationKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).ShopArticleGUID) > -1 Then
+      xkyFile = alternativeXKY2File
 
     End If
 
@@ -97,24 +97,24 @@ Public Class HelpersLicensing_2015
 
     Dim params$ : Dim prmList = New List(Of PhoneParams.AprParam)
 
-    Dim lsp2_addSnapListURLs As Boolean = PhoneParams.GetAprParamValue(schemeParams, "\CompilerValue\WriteLicenseURLswithLicDeregister") = "1"
-    If lsp2_addSnapListURLs = True Then
+    Dim writeLicenseURLsWithLicDeregister As Boolean = PhoneParams.GetAprParamValue(schemeParams, "\CompilerValue\WriteLicenseURLswithLicDeregister") = "1"
+    If writeLicenseURLsWithLicDeregister = True Then
       Dim licWizEnabled As Boolean = PhoneParams.GetAprParamValue(schemeParams, "\CompilerValue\License\Wizard\Enabled") = "1"
-      Dim licWiz1Config_use As Boolean = PhoneParams.GetAprParamValue(schemeParams, "\CompilerValue\License\Wizard\UseOnlyHttpRequests") = "1"
-      Dim forceLicenseURLs_mode As Boolean = PhoneParams.GetAprParamValue(schemeParams, "\CompilerValue\License\Wizard\ForceLicenseURLs") = "1"
+      Dim useOnlyHttpRequests As Boolean = PhoneParams.GetAprParamValue(schemeParams, "\CompilerValue\License\Wizard\UseOnlyHttpRequests") = "1"
+      Dim forceLicenseURLs As Boolean = PhoneParams.GetAprParamValue(schemeParams, "\CompilerValue\License\Wizard\ForceLicenseURLs") = "1"
       Dim forceLicenseURLsList As String = PhoneParams.GetAprParamValue(schemeParams, "\CompilerValue\License\Wizard\ForceLicenseURLsList")
 
       Dim wasChangedLicWizXML As Boolean = False
-      Dim licWiz1Xml_l As String = ""
+      Dim licWizXml As String = ""
       Software.SetLicenseWizardValues(
-                                wasChangedLicWizXML, licWiz1Xml_l,
-                                True, autoprovURL, schemeGUID, licWizEnabled, licWiz1Config_use, forceLicenseURLs_mode, forceLicenseURLsList)
+                                wasChangedLicWizXML, licWizXml,
+                                True, autoprovURL, schemeGUID, licWizEnabled, useOnlyHttpRequests, forceLicenseURLs, forceLicenseURLsList)
 
       ' Wizard2 is flagged enabled only when SetLicenseWizardValues reports that it changed the
       ' wizard XML. The config XML is written either way.
       prmList.Add(New PhoneParams.AprParam("\License\Wizard2\Enabled", IIf(wasChangedLicWizXML = True, 1, 0)))
 
-      prmList.Add(New PhoneParams.AprParam("\License\Wizard2\Config", licWiz1Xml_l))
+      prmList.Add(New PhoneParams.AprParam("\License\Wizard2\Config", licWizXml))
     End If
 
     If customerNumber > "" Then prmList.Add(New PhoneParams.AprParam("\License\CustomerNumber", customerNumber))
