@@ -29,16 +29,16 @@ Public Class HelpersLicensing_2015
     ' left untouched because it was passed ByVal.
     schemeParams = New List(Of PhoneParams.AprParam)
     schemeParams.Add(New PhoneParams.AprParam("\System\IsDemoVersion", "0"))
-    schemeParams.Add(New PhoneParams.AprParam("\License\ActivationID", CType(activationKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseKey))
+    schemeParams.Add(New PhoneParams.AprParam("\License\ActivationID", activationKey.LicenseKey))
     ' Dates use dashes in the time part as well. For example, 7 March 2015 14:05:09 becomes
     ' "2015-03-07T14-05-09".
     schemeParams.Add(New PhoneParams.AprParam("\License\CreatedAt", Format(licenseDate, "yyyy-MM-ddTHH-mm-ss")))
     schemeParams.Add(New PhoneParams.AprParam("\License\TimeBomb", Format(CType(activationKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).ValidUntil, "yyyy-MM-ddTHH-mm-ss")))
     schemeParams.Add(New PhoneParams.AprParam("\License\ValidDays", 365))
-    schemeParams.Add(New PhoneParams.AprParam("\License\FirstName", CType(activationKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).Firstname))
-    schemeParams.Add(New PhoneParams.AprParam("\License\LastName", CType(activationKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).Lastname))
-    schemeParams.Add(New PhoneParams.AprParam("\License\CompanyName", CType(activationKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).Company))
-    schemeParams.Add(New PhoneParams.AprParam("\License\CustomerNumber", CType(activationKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).CustomerNumber))
+    schemeParams.Add(New PhoneParams.AprParam("\License\FirstName", activationKey.Firstname))
+    schemeParams.Add(New PhoneParams.AprParam("\License\LastName", activationKey.Lastname))
+    schemeParams.Add(New PhoneParams.AprParam("\License\CompanyName", activationKey.Company))
+    schemeParams.Add(New PhoneParams.AprParam("\License\CustomerNumber", activationKey.CustomerNumber))
     If enableP2PEncryption = True Then schemeParams.Add(New PhoneParams.AprParam("\P2PEncryption\Enabled", "1"))
 
     ' The key's own stored parameters are appended after the fixed license entries, so they follow
@@ -56,10 +56,10 @@ Public Class HelpersLicensing_2015
         xkyFile = TrialPeriodXKYFile
       End If
 
-    ElseIf alternativeXKY1Enabled = True AndAlso Array.IndexOf(alternativeXKY1GUIDs, (CType(activationKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).ShopArticleGUID)) > -1 Then
+    ElseIf alternativeXKY1Enabled = True AndAlso Array.IndexOf(alternativeXKY1GUIDs, activationKey.ShopArticleGUID) > -1 Then
       xkyFile = alternativeXKY1File
 
-    ElseIf alternativeXKY2Enabled = True AndAlso Array.IndexOf(alternativeXKY2GUIDs, CType(activationKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).ShopArticleGUID) > -1 Then
+    ElseIf alternativeXKY2Enabled = True AndAlso Array.IndexOf(alternativeXKY2GUIDs, activationKey.ShopArticleGUID) > -1 Then
       xkyFile = alternativeXKY2File
 
     End If
@@ -355,7 +355,7 @@ Public Class HelpersLicensing_2015
           Dim licenseLogNote As New Text.StringBuilder
           ' The log entry is written before the file is generated, so it is recorded even when
           ' generation fails below.
-          Queries2.NinjaLicensing.AddLicenseLog(CType(activationKey, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseKey, rUrlParams.LicID, rUrlParams.SoftwareVersion, Enums.PhoneStatus._PhoneStatus_0_Registered, regUnregReason, licenseLogNote.ToString)
+          Queries2.NinjaLicensing.AddLicenseLog(activationKey.LicenseKey, rUrlParams.LicID, rUrlParams.SoftwareVersion, Enums.PhoneStatus._PhoneStatus_0_Registered, regUnregReason, licenseLogNote.ToString)
 
           GenarateAPR(rUrlParams.schemeParams, activationKey, licenseDate, enableP2PEncryption, APR, [error])
 
@@ -459,7 +459,7 @@ Public Class HelpersLicensing_2015
       If APR IsNot Nothing AndAlso APR.Length > 0 Then
         response.LicenseKey = Convert.ToBase64String(APR)
         response.SoftphoneAPI = HelpersLicensing_2015.BuildXmlSoftphoneApi(sessionID, HelpersLicenseForm.SoftphoneApiResponses.ImportLicense, True, skipResetSettings)
-        Log.Licensing("APR length: " & HelpersObnorelPublic.Common.GetFileSize(CDbl(APR.Length), False), "")
+        Log.Licensing("APR length: " & HelpersObnorelPublic.Common.GetFileSize(APR.Length, False), "")
       End If
 
       HelpersObnorelPublic.json.ResponseJSonObject(response)
@@ -476,30 +476,30 @@ Public Class HelpersLicensing_2015
                             registered As Boolean, forceShowLicensingWindow As Boolean, [error] As String) As structures.HandlerResponse.ResponseSoftphoneAPI
 
       Dim st As New AutoprovLibs.v2017.Cloud.IncomingParams.Licensing()
-      st.BrandID = CType(softphoneLicense, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).BrandID
-      st.CustomerNumber = CType(softphoneLicense, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).CustomerNumber
+      st.BrandID = softphoneLicense.BrandID
+      st.CustomerNumber = softphoneLicense.CustomerNumber
       st.LCID = 1031
-      st.LicenseKey = CType(softphoneLicense, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseKey
+      st.LicenseKey = softphoneLicense.LicenseKey
       st.MachineID = pRequest.LicID
       st.PrevMachineID = pRequest.PreviousLicID
       st.ParentWindow = CType(pRequest.Window, Integer)
-      st.SchemeGUID = CType(softphoneLicense, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).SchemeGUID
+      st.SchemeGUID = softphoneLicense.SchemeGUID
       st.SessionID = pRequest.SessionID
 
       Dim lps = AutoprovLibs.v2017.Cloud.Tools.InitResponseLicense(st)
 
       With lps
         If registered = True Then
-          .CustomerNumber = CType(softphoneLicense, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).CustomerNumber
-          .LicenseKey = CType(softphoneLicense, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseKey
+          .CustomerNumber = softphoneLicense.CustomerNumber
+          .LicenseKey = softphoneLicense.LicenseKey
           .IsTrial = CType(softphoneLicense, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).IsTestKey
           .IsActive = CType(softphoneLicense, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).IsActive
           .ValidUntil = CType(softphoneLicense, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).ValidUntil
-          .InvoiceNumber = CType(softphoneLicense, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).InvoiceNumber
+          .InvoiceNumber = softphoneLicense.InvoiceNumber
           ' A missing license date is sent as the 1899-12-31 placeholder. TrialRequestedOn carries
           ' the license date only for test keys.
-          .LicenseDate = IIf(CType(softphoneLicense, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseDate = Nothing, New Date(1899, 12, 31), CType(softphoneLicense, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseDate)
-          .LicenseKey = CType(softphoneLicense, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseKey
+          .LicenseDate = IIf(softphoneLicense.LicenseDate = Nothing, New Date(1899, 12, 31), softphoneLicense.LicenseDate)
+          .LicenseKey = softphoneLicense.LicenseKey
           .TrialRequestedOn = IIf(CType(softphoneLicense, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).IsTestKey = True, CType(softphoneLicense, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes).LicenseDate, New Date(1899, 12, 31))
         End If
         Select Case actionType
@@ -514,7 +514,7 @@ Public Class HelpersLicensing_2015
 
       ' Only phones with status Registered are counted. Unregistered entries stay in PhoneIDs but
       ' are not included.
-      Dim registeredPhones = softphoneLicense.PhoneIDs.FindAll(Function(x As Autoprovisioning.JugglerKey.JugglerKeyPhoneID) CType(x, AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes_phoneids).PhoneStatus = Enums.PhoneStatus._PhoneStatus_0_Registered)
+      Dim registeredPhones = softphoneLicense.PhoneIDs.FindAll(Function(x As Autoprovisioning.JugglerKey.JugglerKeyPhoneID) x.PhoneStatus = Enums.PhoneStatus._PhoneStatus_0_Registered)
       lps.NumberOfLicenses = softphoneLicense.LicenseCounterOrig
       lps.RegisteredPhones = registeredPhones.Count
       lps.Registered = registered
